@@ -389,8 +389,6 @@ Public Class clsLIRCServer
         ' Only captures of 34 or 2 pulses are classified. A 2-pulse capture carrying repeats is
         ' handled in the repeat branch below.
         If (mDataCount = 34) Or (mDataCount = 2) Then
-            isValid = True
-
             For i As Integer = 0 To mDataCount - 1
                 getDigit(Pulses(i))
             Next
