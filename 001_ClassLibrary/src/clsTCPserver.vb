@@ -48,7 +48,7 @@ Public Class clsTCPserver
 
         Dim tc As TcpClient
         On Error GoTo lblerror
-        For Each tc In Clients
+        For Each tc In Clients.ToArray()
             Dim stream As NetworkStream = tc.GetStream()
             stream.BeginWrite(byteData, 0, byteData.Length, AddressOf SendCallback, tc)
         Next

@@ -16,7 +16,7 @@ Public Class Server
         ' even though code is passed first.
         LogMessage(String.Format("Repeat Key - Remote: {0} key: {1} repeats: {3} code: {2} ", Remote, key, code, Repeats))
 
-        TCPserver.SendData(code, Repeats.ToString, key, Remote)
+        TCPserver.SendData(code, Repeats.ToString("x"), key, Remote)
     End Sub
 
     Private Sub RemoteControl_UnknownKey(ByVal code As String) Handles RemoteControl.UnknownKey
