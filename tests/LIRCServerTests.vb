@@ -58,7 +58,7 @@ Public Class LIRCServerTests
     Public Sub HeldKeyRaisesRepeatKeyAfterTheFirstDelay()
         Harness.Capture(Receiver, Harness.KeyPulses(&H10EF807FUI))
         Harness.Capture(Receiver, Harness.RepeatPulses)
-        Threading.Thread.Sleep(600)
+        Threading.Thread.Sleep(800)
         Harness.Capture(Receiver, Harness.RepeatPulses)
 
         CollectionAssert.AreEqual(New String() {"new TestRemote Play 10EF807F", "repeat TestRemote Play 2"}, Events)
@@ -67,7 +67,7 @@ Public Class LIRCServerTests
     <Test>
     Public Sub RepeatWithoutAKeyIsIgnored()
         Harness.Capture(Receiver, Harness.KeyPulses(&H10EF1234UI))
-        Threading.Thread.Sleep(600)
+        Threading.Thread.Sleep(800)
         Harness.Capture(Receiver, Harness.RepeatPulses)
 
         CollectionAssert.AreEqual(New String() {"unknown 10EF1234"}, Events)

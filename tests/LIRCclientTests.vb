@@ -64,7 +64,7 @@ Public Class LIRCclientTests
         Sender.SendData("10EF807F", "0", "Play", "TestRemote")
         Received(1)
         Sender.SendData("00", "1", "Play", "TestRemote")
-        Thread.Sleep(600)
+        Thread.Sleep(800)
         Sender.SendData("00", "a", "Play", "TestRemote")
 
         CollectionAssert.AreEqual(New String() {"new Play TestRemote", "repeat Play TestRemote 10"}, Received(2))

@@ -49,7 +49,7 @@ Public Class ServerTests
             For i As Integer = 1 To 9
                 Harness.Capture(receiver, Harness.RepeatPulses)
             Next
-            Threading.Thread.Sleep(600)
+            Threading.Thread.Sleep(800)
             Harness.Capture(receiver, Harness.RepeatPulses)
 
             Assert.AreEqual("00 a Play TestRemote", Read(connection))
