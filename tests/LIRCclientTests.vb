@@ -16,9 +16,9 @@ Public Class LIRCclientTests
     <SetUp>
     Public Sub Connect()
         Sender = Harness.Member(Harness.Server(), "TCPserver")
-        Events.Clear()
         Client = New clsLIRCclient(Nothing)
         Thread.Sleep(300)
+        Events.Clear()
     End Sub
 
     <TearDown>
