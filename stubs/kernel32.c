@@ -175,17 +175,21 @@ static int append(char *buffer, int size, int *used, const char *s)
     return 1;
 }
 
-/* Each string ends with a null and one more null ends the list; the count leaves that one out. */
+/*
+ * Each string ends with a null and one more null ends the list; the count leaves that one out.
+ * A comment or a line without '=' comes back as it stands, blank lines not at all.
+ */
 int GetPrivateProfileSection(const char *section, char *buffer, int size, const char *file)
 {
     char *lines[MAXLINES], k[4096], v[4096], kv[8194];
     int end, used = 0, n = load(file, lines);
     int start = find_section(lines, n, section, &end);
     for (int i = start + 1; start >= 0 && i < end; i++) {
-        if (!entry(lines[i], k, v, sizeof k))
-            continue;
-        snprintf(kv, sizeof kv, "%s=%s", k, v);
-        if (!append(buffer, size, &used, kv))
+        if (entry(lines[i], k, v, sizeof k))
+            snprintf(kv, sizeof kv, "%s=%s", k, v);
+        else
+            trim(lines[i], strlen(lines[i]), kv, sizeof kv);
+        if (*kv && !append(buffer, size, &used, kv))
             break;
     }
     unload(lines, n);

@@ -61,7 +61,12 @@ Public Class Harness
     Public Shared Sub Capture(ByVal receiver As ClassLibrary.clsLIRCServer, ByVal widths As Long())
         Dim pulses As Array = Member(receiver, "Pulses")
         For i As Integer = 0 To widths.Length \ 2 - 1
-            pulses.SetValue(Activator.CreateInstance(pulses.GetType().GetElementType(), widths(2 * i), widths(2 * i + 1)), i)
+            ' As getData does, only Lo and Hi are written: Type keeps what the last capture left. A
+            ' ValueType, not an Object, so that Visual Basic does not copy the boxed structure.
+            Dim pulse As ValueType = pulses.GetValue(i)
+            pulse.GetType().GetField("Lo").SetValue(pulse, widths(2 * i))
+            pulse.GetType().GetField("Hi").SetValue(pulse, widths(2 * i + 1))
+            pulses.SetValue(pulse, i)
         Next
         GetType(ClassLibrary.clsLIRCServer).GetField("Index", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(receiver, widths.Length \ 2)
         GetType(ClassLibrary.clsLIRCServer).GetMethod("OneshotTimer_Tick", BindingFlags.NonPublic Or BindingFlags.Instance) _

@@ -25,7 +25,7 @@ Public Class IniFileTests
 
     <Test>
     Public Sub ReadsSectionsLeavingOutEmptyValues()
-        File.WriteAllText("sections.ini", "[One]" & vbLf & "A=1" & vbLf & "Empty=" & vbLf & " B = 2 " & vbLf & vbLf & "[Two]" & vbLf & "C=3" & vbLf)
+        File.WriteAllText("sections.ini", "[One]" & vbLf & "A=1" & vbLf & "Empty=" & vbLf & "NoValue" & vbLf & " B = 2 " & vbLf & vbLf & "[Two]" & vbLf & "C=3" & vbLf)
 
         Dim section As Dictionary(Of String, String) = clsIniFile.getSection("sections.ini", "One")
         CollectionAssert.AreEquivalent(New String() {"A", "B"}, section.Keys)

@@ -74,6 +74,20 @@ Public Class LIRCServerTests
     End Sub
 
     <Test>
+    Public Sub StopWhileABurstIsPolledEndsThePolling()
+        ' As PinChanged does on the first edge: the poll thread then spins on the pin.
+        Dim threadData As Object = Harness.Member(Receiver, "ThreadData")
+        CType(threadData.GetType().GetField("AR").GetValue(threadData), Threading.AutoResetEvent).Set()
+        Threading.Thread.Sleep(20)
+        Receiver.Stop()
+
+        ' Stopped by its abort: a poll thread that reads the closed port dies of the exception, which
+        ' ends the program (the test runner goes on past it).
+        Dim state As Threading.ThreadState = CType(Harness.Member(Receiver, "PollThread"), Threading.Thread).ThreadState
+        Assert.IsTrue((state And (Threading.ThreadState.AbortRequested Or Threading.ThreadState.Aborted)) <> 0, state.ToString())
+    End Sub
+
+    <Test>
     Public Sub BadIniMakesStartThrow()
         File.WriteAllText("bad.ini", "[Broken]" & vbLf & "pre_data=XYZ" & vbLf & "Play=807F" & vbLf)
         Using broken As New clsLIRCServer("bad.ini", Nothing, "com4")

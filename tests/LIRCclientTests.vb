@@ -26,10 +26,20 @@ Public Class LIRCclientTests
         Client.Dispose()
     End Sub
 
+    ''' <summary>
+    ''' Set, the next NewKey holds the client's reading for a while, so the packets sent meanwhile
+    ''' arrive together.
+    ''' </summary>
+    Private HoldReading As Boolean
+
     Private Sub Client_NewKey(ByVal sender As clsLIRCclient, ByVal key As String, ByVal Remote As String) Handles Client.NewKey
         SyncLock Events
             Events.Add(String.Format("new {0} {1}", key, Remote))
         End SyncLock
+        If HoldReading Then
+            HoldReading = False
+            Thread.Sleep(300)
+        End If
     End Sub
 
     Private Sub Client_RepeatKey(ByVal sender As clsLIRCclient, ByVal key As String, ByVal Remote As String, ByVal count As Integer) Handles Client.RepeatKey
@@ -68,6 +78,17 @@ Public Class LIRCclientTests
         Sender.SendData("00", "a", "Play", "TestRemote")
 
         CollectionAssert.AreEqual(New String() {"new Play TestRemote", "repeat Play TestRemote 10"}, Received(2))
+    End Sub
+
+    <Test>
+    Public Sub PacketsReadTogetherEachRaiseTheirKey()
+        HoldReading = True
+        Sender.SendData("10EF807F", "0", "Play", "TestRemote")
+        Thread.Sleep(100)
+        Sender.SendData("20DF10EF", "0", "Power", "OtherRemote")
+        Sender.SendData("10EF807F", "0", "Play", "TestRemote")
+
+        CollectionAssert.AreEqual(New String() {"new Play TestRemote", "new Power OtherRemote", "new Play TestRemote"}, Received(3))
     End Sub
 
     <Test>

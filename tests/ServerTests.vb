@@ -32,9 +32,27 @@ Public Class ServerTests
 
             Harness.Capture(Harness.Member(server, "RemoteControl"), Harness.KeyPulses(&H10EF807FUI))
 
-            Assert.AreEqual("10EF807F 0 Play TestRemote", Read(connection))
+            Assert.AreEqual("10EF807F 0 Play TestRemote" & vbLf, Read(connection))
             StringAssert.EndsWith("New Key - Remote: TestRemote key: Play code: 10EF807F ", LastLine(server))
             Assert.IsTrue(Harness.WaitFor(Function() LastLine(clientWindow).EndsWith("New Key - Remote: TestRemote key: Play ")))
+        End Using
+    End Sub
+
+    <Test>
+    Public Sub ClientsAfterADroppedOneGoOnReceiving()
+        Dim server As Global.Server.Server = Harness.Server()
+        Dim dropped As New TcpClient("127.0.0.1", 8765)
+        Using connection As New TcpClient("127.0.0.1", 8765)
+            Threading.Thread.Sleep(300)
+            dropped.Close()
+            Dim receiver As ClassLibrary.clsLIRCServer = Harness.Member(server, "RemoteControl")
+            Dim clients As List(Of TcpClient) = Harness.Member(Harness.Member(server, "TCPserver"), "Clients")
+            For i As Integer = 1 To 3
+                Harness.Capture(receiver, Harness.KeyPulses(&H10EF807FUI))
+                Assert.AreEqual("10EF807F 0 Play TestRemote" & vbLf, Read(connection), "key " & i)
+                ' The client whose write failed has left the list.
+                Assert.IsTrue(Harness.WaitFor(Function() clients.ToArray().All(Function(c) c.Connected)), "key " & i)
+            Next
         End Using
     End Sub
 
@@ -45,14 +63,14 @@ Public Class ServerTests
             Threading.Thread.Sleep(300)
             Dim receiver As ClassLibrary.clsLIRCServer = Harness.Member(server, "RemoteControl")
             Harness.Capture(receiver, Harness.KeyPulses(&H10EF807FUI))
-            Assert.AreEqual("10EF807F 0 Play TestRemote", Read(connection))
+            Assert.AreEqual("10EF807F 0 Play TestRemote" & vbLf, Read(connection))
             For i As Integer = 1 To 9
                 Harness.Capture(receiver, Harness.RepeatPulses)
             Next
             Threading.Thread.Sleep(800)
             Harness.Capture(receiver, Harness.RepeatPulses)
 
-            Assert.AreEqual("00 a Play TestRemote", Read(connection))
+            Assert.AreEqual("00 a Play TestRemote" & vbLf, Read(connection))
             StringAssert.EndsWith("Repeat Key - Remote: TestRemote key: Play repeats: 10 code: 00 ", LastLine(server))
         End Using
     End Sub

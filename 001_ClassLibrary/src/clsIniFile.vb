@@ -128,13 +128,13 @@ Public Class clsIniFile
         Return namesArray
     End Function
     ''' <summary>
-    ''' Key and value are trimmed. An empty value returns False, so getSection leaves that entry
-    ''' out.
+    ''' Key and value are trimmed; the value is all after the first "=". An empty value, or a line
+    ''' without "=", returns False, so getSection leaves that entry out.
     ''' </summary>
     Private Shared Function Parse(ByVal instring As String, ByRef key As String, ByRef Value As String) As Boolean
-        Dim parts As String() = instring.Split(New Char() {"="c})
+        Dim parts As String() = instring.Split(New Char() {"="c}, 2)
         key = parts(0).Trim()
-        Value = parts(1).Trim()
+        Value = If(parts.Length > 1, parts(1).Trim(), "")
         If (Value = "") Then
             Return False
         Else

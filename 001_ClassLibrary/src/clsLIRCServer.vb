@@ -142,10 +142,16 @@ Public Class clsLIRCServer
     End Sub
 
     ''' <summary>
-    ''' Closes the port first, then aborts the polling thread, which may be blocked on AR or
-    ''' spinning on CDHolding.
+    ''' Aborts the polling thread first, which may be blocked on AR or spinning on CDHolding, and
+    ''' waits for it to end, so that it never reads the closed port. Then closes the port and stops
+    ''' the timers; Start and the next key start them again.
     ''' </summary>
     Public Sub [Stop]()
+        If PollThread IsNot Nothing Then
+            PollThread.Abort()
+            PollThread.Join()
+        End If
+
         If ComPort.IsOpen Then
             ComPort.RtsEnable = False
             ComPort.DtrEnable = False
@@ -155,9 +161,8 @@ Public Class clsLIRCServer
             System.Threading.Thread.Sleep(200)
         End If
 
-        If PollThread IsNot Nothing Then
-            PollThread.Abort()
-        End If
+        RepeatTimer.Change(Threading.Timeout.Infinite, Threading.Timeout.Infinite)
+        If OneshotTimer IsNot Nothing Then OneshotTimer.Dispose()
     End Sub
 #End Region
 
@@ -394,6 +399,8 @@ Public Class clsLIRCServer
             Next
         Else
             isValid = False
+            ' Their Types are left from an earlier capture, and getKeyCode must not decode them.
+            Array.Clear(Pulses, 0, Pulses.Length)
         End If
 
         Dim CurrentKeyCode As DWORD = getKeyCode(Pulses, mDataCount)

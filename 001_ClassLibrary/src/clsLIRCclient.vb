@@ -89,28 +89,31 @@ Public Class clsLIRCclient : Implements IDisposable
             ' With Enabled False the data is still read and discarded, so reading carries on.
             If mEnabled Then
                 Dim keystrok() As Char = {" "c}
-                Dim myKey As String() = input.Split(keystrok)
-                ' The repeat field is hex and is 0 on the first press, so "0a" is the tenth
-                ' repeat.
-                Dim reptext As Integer = Convert.ToInt16(myKey(1), 16)
-                Dim myKeyname As String = myKey(2)
-                Dim myRemotename As String = myKey(3)
-                myRemotename = myRemotename.Replace(vbLf, "")
+                ' Each packet ends with a line feed, and one read can hold several packets.
+                For Each packet As String In input.Split(New Char() {vbLf}, StringSplitOptions.RemoveEmptyEntries)
+                    Dim myKey As String() = packet.Split(keystrok)
+                    ' The repeat field is hex and is 0 on the first press, so "0a" is the tenth
+                    ' repeat.
+                    Dim reptext As Integer = Convert.ToInt16(myKey(1), 16)
+                    Dim myKeyname As String = myKey(2)
+                    Dim myRemotename As String = myKey(3)
+                    myRemotename = myRemotename.Replace(vbLf, "")
 
-                SyncLock RepeatTimer
-                    If reptext = 0 Then
-                        RepeatFlag = False
-                        RepeatTimer.Change(delay1, delay2)
-                        RaiseEventNewKey(myKeyname, myRemotename)
-                    Else
-                        ' Only the timer sets RepeatFlag, so repeat packets arriving between ticks
-                        ' are dropped.
-                        If RepeatFlag Then
+                    SyncLock RepeatTimer
+                        If reptext = 0 Then
                             RepeatFlag = False
-                            RaiseEventRepeatKey(myKeyname, myRemotename, reptext)
+                            RepeatTimer.Change(delay1, delay2)
+                            RaiseEventNewKey(myKeyname, myRemotename)
+                        Else
+                            ' Only the timer sets RepeatFlag, so repeat packets arriving between
+                            ' ticks are dropped.
+                            If RepeatFlag Then
+                                RepeatFlag = False
+                                RaiseEventRepeatKey(myKeyname, myRemotename, reptext)
+                            End If
                         End If
-                    End If
-                End SyncLock
+                    End SyncLock
+                Next
 
             End If
 
@@ -216,6 +219,7 @@ Public Class clsLIRCclient : Implements IDisposable
             ' running ShutDown again.
             If disposing Then
                 ShutDown()
+                RepeatTimer.Dispose()
             End If
         End If
         Me.disposedValue = True

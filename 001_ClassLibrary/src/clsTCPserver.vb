@@ -25,7 +25,9 @@ Public Class clsTCPserver
 
         ' End the operation and keep the connected client.
         Dim client As TcpClient = acceptListener.EndAcceptTcpClient(ar)
-        Clients.Add(client)
+        SyncLock Clients
+            Clients.Add(client)
+        End SyncLock
 
         ' Restart BeginAcceptTcpClient to handle connections 
         ' from others clients.
@@ -33,8 +35,8 @@ Public Class clsTCPserver
     End Sub
 
     ''' <summary>
-    ''' SendData("KEY", "Play") sends "KEY Play" with no line terminator, and non-ASCII characters
-    ''' become "?". At least one argument is required.
+    ''' SendData("KEY", "Play") sends "KEY Play" and a line feed, which ends each packet for the
+    ''' clients, and non-ASCII characters become "?". At least one argument is required.
     ''' </summary>
     Public Sub SendData(ByVal ParamArray strData() As String)
         Dim strOut As String = strData(0)
@@ -44,11 +46,15 @@ Public Class clsTCPserver
         Next
 
         ' Translate the passed message into ASCII and store it as a Byte array.
-        Dim byteData As Byte() = Encoding.ASCII.GetBytes(strOut)
+        Dim byteData As Byte() = Encoding.ASCII.GetBytes(strOut & vbLf)
 
         Dim tc As TcpClient
+        Dim targets As TcpClient()
+        SyncLock Clients
+            targets = Clients.ToArray()
+        End SyncLock
         On Error GoTo lblerror
-        For Each tc In Clients.ToArray()
+        For Each tc In targets
             Dim stream As NetworkStream = tc.GetStream()
             stream.BeginWrite(byteData, 0, byteData.Length, AddressOf SendCallback, tc)
         Next
@@ -56,15 +62,23 @@ Public Class clsTCPserver
         Exit Sub
 lblerror:
         ' A client whose stream cannot be obtained or written is dropped.
-        Clients.Remove(tc)
+        SyncLock Clients
+            Clients.Remove(tc)
+        End SyncLock
         Resume Next
     End Sub
 
     Private Sub SendCallback(ByVal ar As IAsyncResult)
         Dim client As TcpClient = CType(ar.AsyncState, TcpClient)
-        Dim stream As NetworkStream = client.GetStream()
-        ' Write errors surface here on the callback thread, not in SendData.
-        stream.EndWrite(ar)
+        ' Write errors surface here on the callback thread, not in SendData: that client is dropped.
+        Try
+            Dim stream As NetworkStream = client.GetStream()
+            stream.EndWrite(ar)
+        Catch
+            SyncLock Clients
+                Clients.Remove(client)
+            End SyncLock
+        End Try
 
     End Sub
 
