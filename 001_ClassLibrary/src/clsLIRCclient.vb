@@ -97,7 +97,6 @@ Public Class clsLIRCclient : Implements IDisposable
                     Dim reptext As Integer = Convert.ToInt16(myKey(1), 16)
                     Dim myKeyname As String = myKey(2)
                     Dim myRemotename As String = myKey(3)
-                    myRemotename = myRemotename.Replace(vbLf, "")
 
                     SyncLock RepeatTimer
                         If reptext = 0 Then
