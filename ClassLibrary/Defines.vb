@@ -1,8 +1,5 @@
 Public Module Defines
 
-    ''' <summary>
-    ''' Same value as clsLIRCServer's default port.
-    ''' </summary>
     Public Const Remote_Serial_Port As String = "com4"  ' the serial port used for IRremote processing
     ''' <summary>
     ''' Relative path, resolved against the process's current directory.

@@ -11,7 +11,7 @@ Public Class clsLIRCServer
     Private WithEvents ComPort As New SerialPort
     Private mParent As Control = Nothing
     Private mFileName As String
-    Private mPortName As String = "com4"
+    Private mPortName As String = Remote_Serial_Port
     Private mBaudRate As Integer = 115200
 
     '
@@ -69,7 +69,7 @@ Public Class clsLIRCServer
 #End Region
 
 #Region " Constructors "
-    Public Sub New(ByVal strFileName As String, ByVal Parent As Control, Optional ByVal ComPort As String = "com4")
+    Public Sub New(ByVal strFileName As String, ByVal Parent As Control, Optional ByVal ComPort As String = Remote_Serial_Port)
 
 
         mPortName = ComPort

@@ -35,7 +35,7 @@ Public Class clsLIRCclient : Implements IDisposable
     Public Sub New(ByVal Parent As Control)
         m_Parent = Parent 'Parent is used to raise the events on the UI thread and avoid invoke issues
         Try
-            client = New TcpClient("localhost", 8765)
+            client = New TcpClient("localhost", TCP_IRremote_Port)
             client.GetStream.BeginRead(myReadBuffer, 0, PACKET_SIZE, AddressOf ReceiveData, Nothing)
         Catch ex As System.Net.Sockets.SocketException
             MsgBox(ex.Message)

@@ -1,6 +1,6 @@
 Public Class Server
 
-    Private WithEvents RemoteControl As New ClassLibrary.clsLIRCServer("..\..\..\ClassLibrary\remotes.ini", Me, "com4")
+    Private WithEvents RemoteControl As New ClassLibrary.clsLIRCServer(ClassLibrary.Defines.RemoteIniFile, Me, ClassLibrary.Defines.Remote_Serial_Port)
 
     Private WithEvents TCPserver As New ClassLibrary.clsTCPserver
 
@@ -38,7 +38,7 @@ Public Class Server
 
     Private Sub IRServer_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' Listens on loopback only, so only local clients can connect.
-        TCPserver.StartListening("127.0.0.1", 8765)
+        TCPserver.StartListening("127.0.0.1", ClassLibrary.Defines.TCP_IRremote_Port)
         RemoteControl.Start()
     End Sub
 
