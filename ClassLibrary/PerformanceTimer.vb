@@ -124,18 +124,14 @@ Public Class PerformanceTimer
     End Function
 
     Public Shared Function CurrentCounts() As Long
-        Dim mbolRes As Boolean
-
         Dim tmp As Long
-        mbolRes = (QueryPerformanceCounter(tmp) <> 0)
+        QueryPerformanceCounter(tmp)
 
         Return tmp
     End Function
 
     Public Shared Sub Start(ByRef MyData As Data)
-        Dim retval As Integer
-
-        retval = QueryPerformanceCounter(MyData.StartCount)
+        QueryPerformanceCounter(MyData.StartCount)
 
     End Sub
 

@@ -276,7 +276,7 @@ Public Class clsLIRCServer
         End Sub
 
         Public Overrides Function ToString() As String
-            Return Lo.ToString & vbTab & Hi.ToString & vbTab & CType(Type, Digits).ToString
+            Return Lo.ToString & vbTab & Hi.ToString & vbTab & Type.ToString
         End Function
     End Structure
 
