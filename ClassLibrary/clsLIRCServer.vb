@@ -456,7 +456,7 @@ Public Class clsLIRCServer
     ''' Only wakes doPolling when CDHolding goes false. Later edges of the burst are read by polling
     ''' while isBusy is set.
     ''' </summary>
-    Private Sub CommPort_PinChanged(ByVal sender As Object, ByVal e As System.IO.Ports.SerialPinChangedEventArgs) Handles ComPort.PinChanged
+    Private Sub ComPort_PinChanged(ByVal sender As Object, ByVal e As System.IO.Ports.SerialPinChangedEventArgs) Handles ComPort.PinChanged
         If ThreadData.isBusy Then
             Exit Sub   ' don't interrupt an active pulse gathering
         End If
@@ -477,14 +477,14 @@ Public Class clsLIRCServer
     ''' fill loWord and the rest fill HiWord. Header and Repeat consume no bit. A Header sets
     ''' isValid and resets RepeatCount.
     ''' </summary>
-    Private Function getKeyCode(ByVal PW() As PulseInfo, ByVal DW As Integer) As DWORD
+    Private Function getKeyCode(ByVal PW() As PulseInfo, ByVal PulseCount As Integer) As DWORD
 
         Dim j As Integer = 0
         Dim lo As UInt16 = 0
         Dim isFilled As Boolean = False
 
         Try
-            For i As Integer = DW - 1 To 0 Step -1
+            For i As Integer = PulseCount - 1 To 0 Step -1
                 Select Case PW(i).Type
                     Case Digits.One
                         ' A 33rd data bit makes CUShort(2 ^ 16) throw, and the Catch returns the

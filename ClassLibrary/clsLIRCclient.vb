@@ -88,18 +88,18 @@ Public Class clsLIRCclient : Implements IDisposable
             input &= Encoding.ASCII.GetString(myReadBuffer, 0, bytesRead)
             ' With Enabled False the data is still read and discarded, so reading carries on.
             If mEnabled Then
-                Dim keystrok() As Char = {" "c}
+                Dim separator() As Char = {" "c}
                 ' Each packet ends with a line feed, and one read can hold several packets.
                 For Each packet As String In input.Split(New Char() {vbLf}, StringSplitOptions.RemoveEmptyEntries)
-                    Dim myKey As String() = packet.Split(keystrok)
+                    Dim myKey As String() = packet.Split(separator)
                     ' The repeat field is hex and is 0 on the first press, so "0a" is the tenth
                     ' repeat.
-                    Dim reptext As Integer = Convert.ToInt16(myKey(1), 16)
+                    Dim repeats As Integer = Convert.ToInt16(myKey(1), 16)
                     Dim myKeyname As String = myKey(2)
                     Dim myRemotename As String = myKey(3)
 
                     SyncLock RepeatTimer
-                        If reptext = 0 Then
+                        If repeats = 0 Then
                             RepeatFlag = False
                             RepeatTimer.Change(delay1, delay2)
                             RaiseEventNewKey(myKeyname, myRemotename)
@@ -108,7 +108,7 @@ Public Class clsLIRCclient : Implements IDisposable
                             ' ticks are dropped.
                             If RepeatFlag Then
                                 RepeatFlag = False
-                                RaiseEventRepeatKey(myKeyname, myRemotename, reptext)
+                                RaiseEventRepeatKey(myKeyname, myRemotename, repeats)
                             End If
                         End If
                     End SyncLock
